@@ -126,7 +126,7 @@ Public Class OM_INSInstanceEnt
                     ' "0" means the customer was not found. The early return still closes the
                     ' connection through Finally.
                     If strChkCusName = "0" Then
-                        StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrCaptnSchema, "INS_tInstEnt", "CusID")
+                        StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(_ScrXmlCaption, "INS_tInstEnt", "CusID")
                         StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, objTTDepr.FNReadResource("V002", strlang, "MSG"))
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V002", "VALIDATION", StrMsgParam, "")
                         SelReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
@@ -151,7 +151,7 @@ Public Class OM_INSInstanceEnt
                         End If
                     Else
                         SelReturn(0) = "0"
-                        StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrCaptnSchema, "INS_tInstEnt", "CusID")
+                        StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(_ScrXmlCaption, "INS_tInstEnt", "CusID")
                         StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, objTTDepr.FNReadResource("V002", strlang, "MSG"))
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V002", "VALIDATION", StrMsgParam, "")
                     End If
@@ -525,8 +525,8 @@ Public Class OM_INSInstanceEnt
 
             objtxn.FuncCreateConnection(strUnqID, strconn)
             ' The transaction opened here is committed or rolled back inside FnInsINSInstanceEnt,
-            ' FnApprove or FnReject. NF and GF do no work and return an array whose two slots are
-            ' Nothing.
+            ' FnApprove or FnReject; NF and GF save the screen as a draft and commit or roll back
+            ' in FnSetDraft.
             objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = "Y"
             Select Case strOPRTN
@@ -584,7 +584,9 @@ Public Class OM_INSInstanceEnt
                 Case "MC", "A", "GC", "R"
                     SelReturn = FnConfirm(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg), allowoverride)
                 Case "NF"
+                    SelReturn = FnSetDraft(objDrafts.FnInsertDraft(strUnqID, strMnuID, strBrID & "|" & strPrdID & "|" & dsOM.Tables("INS_tInstEnt").Rows(0)("AcctID"), strBrID, dsOM.Tables("INS_tInstEnt").Rows(0)("AcctLName"), objTDll.FnDSToXML(dsOM), strUsrID, strLogDt))
                 Case "GF"
+                    SelReturn = FnSetDraft(objDrafts.FnUpdateDraft(strUnqID, dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID"), dsOM.Tables("INS_tInstEnt").Rows(0)("AcctLName"), objTDll.FnDSToXML(dsOM), strUsrID, strLogDt))
             End Select
             objtxn.FuncCloseConnection(strUnqID)
 
@@ -594,6 +596,23 @@ Public Class OM_INSInstanceEnt
         Finally
             objtxn.FuncCloseConnection(strUnqID)
         End Try
+    End Function
+    ''' <summary>
+    ''' This ends the draft save of NF and GF: P005 and a commit when the draft store answered "-1",
+    ''' otherwise E001 and a rollback. Element 1 is the screen XML.
+    ''' </summary>
+    Private Function FnSetDraft(ByVal DraftReturn() As String) As String()
+        Dim SelReturn() As String = New String(2) {}
+        If DraftReturn(0) = "-1" Then
+            strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objTTDepr.FNReadResource("P005", strlang, "MSG"), "")
+            objtxn.FuncCommitTransaction(strUnqID)
+        Else
+            strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTTDepr.FNReadResource("E001", strlang, "MSG"), "")
+            objtxn.FuncRollbackTransaction(strUnqID)
+        End If
+        SelReturn(0) = DraftReturn(0)
+        SelReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
+        Return SelReturn
     End Function
     ''' <summary>
     ''' V and M validate the key before reading. G, U and H load by HDU_PK_ID. Other tags return

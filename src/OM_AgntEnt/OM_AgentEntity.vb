@@ -226,7 +226,7 @@ Public Class OM_AgentEntity
                             strscreenxml = objTDll.FnDSToXML(ds)
                             strScrMnVal = ds.Tables("INS_tAgentEnt").Rows(0).Item("BrId") + "|" + ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID")
                             Dim strCap As String
-                            strCap = clsXMLMessage.FnReadCaption(Me.ScrXmlCaption, strTblName, "AgentID")
+                            strCap = clsXMLMessage.FnReadCaption(Me.ScrXmlCaption, "INS_tAgentEnt", "AgentID")
                             ' The caption is passed twice as message parameters, joined by a bar.
                             ' For example, a caption of "Agent ID" becomes "Agent ID|Agent ID".
                             ' The new ID is then appended after " : ".
