@@ -530,7 +530,7 @@ Public Class OM_INSInstanceEnt
             objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = "Y"
             Select Case strOPRTN
-                Case "NC"
+                Case "NC", "GC"
                     strAcctID = FnSetID(strUnqID, dsOM.Tables("INS_tInstEnt").Rows(0)("AcctID"), strPrdID, strBrID)
                     dsOM.Tables("INS_tInstEnt").Rows(0)("AcctID") = strAcctID
                     dsTotal = dsOM.Copy()

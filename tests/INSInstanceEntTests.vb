@@ -171,6 +171,11 @@ Public Class INSInstanceEntTests
         Assert.Equal("-1", r(0))
         Assert.Equal("Draft two", Inst("AcctLName"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+
+        ' The committed draft claimed its account number, so the next new instance gets the next one.
+        r = SetToDB()
+        Assert.Equal("-1", r(0))
+        Assert.Equal("2", Val(r(1), "AcctID"))
     End Sub
 
     <Fact>
