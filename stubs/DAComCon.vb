@@ -117,7 +117,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         ''' <summary>
         ''' Writes row into table: each column of the table takes the row's column of the same name,
-        ''' compared ignoring case (the first of two such names wins; empty cells are left out), and
+        ''' compared ignoring case (the first of two such names wins; null cells are left out), and
         ''' then the name/value pairs of sets. Without keys the row is inserted; with keys the rows
         ''' whose key columns hold the row's values are updated. Returns the rows changed.
         ''' </summary>

@@ -29,18 +29,18 @@ Public Class AgentEntityTests
     Public Sub InitPageTakesTheSessionBranchAndDate()
         Dim r() As String = Screen().FnInitPage(Req("AgentEntity.xml", "evBrId", "002", "evBusnsDt", "2026-12-20"), False)
         Assert.Equal("-1", r(0))
-        Assert.Equal("002", Val(r(1), "BrId"))
-        Assert.Equal("002", Val(r(1), "OprBrID"))
-        Assert.Equal("2026-12-20", Val(r(1), "BusinessDate"))
-        Assert.Equal("LowLevel", Val(r(1), "evTASKNAME"))
+        Assert.Equal("002", Field(r(1), "BrId"))
+        Assert.Equal("002", Field(r(1), "OprBrID"))
+        Assert.Equal("2026-12-20", Field(r(1), "BusinessDate"))
+        Assert.Equal("LowLevel", Field(r(1), "evTASKNAME"))
     End Sub
 
     <Fact>
     Public Sub CustomerEventShowsAddressesOrRefusesTheCustomer()
         Dim r() As String = UIEvent("C002", "TXTCusID", "TextChanged")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Y", Val(r(1), "HdnReadOnly"))
-        Assert.Equal("4 Hill Street", XDocument.Parse(Val(r(1), "HdnControl")).Root.Element("ITEMDET").@ADDRESS1)
+        Assert.Equal("Y", Field(r(1), "HdnReadOnly"))
+        Assert.Equal("4 Hill Street", XDocument.Parse(Field(r(1), "HdnControl")).Root.Element("ITEMDET").@ADDRESS1)
 
         For Each strCusID As String In {"C999", ""}
             r = UIEvent(strCusID, "TXTCusID", "TextChanged")
@@ -62,7 +62,7 @@ Public Class AgentEntityTests
         For i As Integer = 1 To 2
             Dim r() As String = Fetch("evOprtnTag", "N", "AgentID", "")
             Assert.Equal("-1", r(0))
-            Assert.Equal("1", Val(r(1), "AgentID"))
+            Assert.Equal("1", Field(r(1), "AgentID"))
         Next
         Assert.Equal("", Sql("SELECT LastValue FROM FRW_tSeq WHERE Purpose = @p0", "AGENTID"))
 
@@ -81,7 +81,7 @@ Public Class AgentEntityTests
 
         ' A stale AgentID is replaced by the next free one, and the message names the caption.
         r = SetToDB("CusID", "C002", "AgentID", "1")
-        Assert.Equal("2", Val(r(1), "AgentID"))
+        Assert.Equal("2", Field(r(1), "AgentID"))
         Assert.Equal("P010:The Agent ID is already in use; a new Agent ID is given : 2 / P006:Record saved successfully.", Msgs(r(1)))
         Assert.Equal("C002", Agent("CusID", "2"))
 
@@ -173,14 +173,14 @@ Public Class AgentEntityTests
         SetToDB()
         Dim r() As String = Fetch("evOprtnTag", "M", "AgentLName", "")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Asha Rao", Val(r(1), "AgentLName"))
-        Assert.Equal("Y", Val(r(1), "HdnReadOnly"))
-        Assert.Equal("12 Lake Road", XDocument.Parse(Val(r(1), "HdnControl")).Root.Element("ITEMDET").@ADDRESS1)
-        Assert.Equal("AUTHORISED", Val(r(1), "evRecStatus"))
-        Assert.Equal("N", Val(r(1), "evRecModifiedStatus"))
+        Assert.Equal("Asha Rao", Field(r(1), "AgentLName"))
+        Assert.Equal("Y", Field(r(1), "HdnReadOnly"))
+        Assert.Equal("12 Lake Road", XDocument.Parse(Field(r(1), "HdnControl")).Root.Element("ITEMDET").@ADDRESS1)
+        Assert.Equal("AUTHORISED", Field(r(1), "evRecStatus"))
+        Assert.Equal("N", Field(r(1), "evRecModifiedStatus"))
 
         r = Fetch("evOprtnTag", "V", "AgentLName", "")
-        Assert.Equal("Asha Rao", Val(r(1), "AgentLName"))
+        Assert.Equal("Asha Rao", Field(r(1), "AgentLName"))
         r = Fetch("evOprtnTag", "V", "AgentID", "9")
         Assert.Equal("1", r(0))
         Assert.Equal("P019:Record not found.", Msgs(r(1)))
@@ -188,15 +188,15 @@ Public Class AgentEntityTests
         SetToDB("evMnuId", "AGT02", "evOprtnTag", "MC", "AgentLName", "Queued")
         r = Fetch("evMnuId", "AGT02", "evOprtnTag", "M", "AgentLName", "")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Queued", Val(r(1), "AgentLName"))
-        Assert.Equal("PENDING", Val(r(1), "evRecStatus"))
+        Assert.Equal("Queued", Field(r(1), "AgentLName"))
+        Assert.Equal("PENDING", Field(r(1), "evRecStatus"))
 
         r = Fetch("evMnuId", "AGT02", "evOprtnTag", "M", "evBrId", "002")
         Assert.StartsWith("P010:", Msgs(r(1)))
 
         r = Fetch("evOprtnTag", "U", "HDU_PK_ID", Sql("SELECT PKID FROM FRW_tUnAuth"), "AgentLName", "")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Queued", Val(r(1), "AgentLName"))
+        Assert.Equal("Queued", Field(r(1), "AgentLName"))
     End Sub
 
     <Fact>

@@ -38,7 +38,7 @@ Public Class INSInstanceEntTests
     End Function
 
     Private Shared Function GridRows(ByVal strXml As String) As IEnumerable(Of XElement)
-        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Val(strXml, "NomineeDetails_GrdXml"), "").Tables(0).Rows.Cast(Of DataRow)().
+        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Field(strXml, "NomineeDetails_GrdXml"), "").Tables(0).Rows.Cast(Of DataRow)().
             Select(Function(row) New XElement("ITEMDET", row.Table.Columns.Cast(Of DataColumn)().Select(Function(c) New XAttribute(c.ColumnName, row(c)))))
     End Function
 
@@ -46,15 +46,15 @@ Public Class INSInstanceEntTests
     Public Sub InitPageTakesTheSessionAndTheMenusProduct()
         Dim r() As String = Screen().FnInitPage(Request({"evBrId", "002", "evBusnsDt", "2026-12-20", "evMnuId", "INS02", "PrdID", ""}))
         Assert.Equal("-1", r(0))
-        Assert.Equal({"002", "2026-12-20", "2026-12-20", "P02"}, {Val(r(1), "BrID"), Val(r(1), "InsStDt"), Val(r(1), "HdnBusnsDt"), Val(r(1), "PrdID")})
+        Assert.Equal({"002", "2026-12-20", "2026-12-20", "P02"}, {Field(r(1), "BrID"), Field(r(1), "InsStDt"), Field(r(1), "HdnBusnsDt"), Field(r(1), "PrdID")})
     End Sub
 
     <Fact>
     Public Sub UIEventsFillTheCustomerAndNominee()
         Dim r() As String = Screen().FnCallFrmUIEvent(Request({"CusID", "C002"}), "TXTCusID", "TextChanged", "False")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Y", Val(r(1), "HdnRead"))
-        Assert.Equal("4 Hill Street", XDocument.Parse(Val(r(1), "ADDRESS")).Root.Element("ITEMDET").@ADDRESS1)
+        Assert.Equal("Y", Field(r(1), "HdnRead"))
+        Assert.Equal("4 Hill Street", XDocument.Parse(Field(r(1), "ADDRESS")).Root.Element("ITEMDET").@ADDRESS1)
 
         r = Screen().FnCallFrmUIEvent(Request({"CusID", "C999"}), "TXTCusID", "TextChanged", "False")
         Assert.Equal("0", r(0))
@@ -62,8 +62,8 @@ Public Class INSInstanceEntTests
 
         r = Screen().FnCallFrmUIEvent(Request({"NominID", "1"}), "TXTNominID", "TextChanged", "False")
         Assert.Equal("-1", r(0))
-        Assert.Equal({"Mrs", "S", "Sita Rao"}, {Val(r(1), "Title"), Val(r(1), "Initial"), Val(r(1), "ApplnLName")})
-        Assert.Equal("7 Temple Road", XDocument.Parse(Val(r(1), "NomineeAdd")).Root.Element("ITEMDET").@ADDRESS1)
+        Assert.Equal({"Mrs", "S", "Sita Rao"}, {Field(r(1), "Title"), Field(r(1), "Initial"), Field(r(1), "ApplnLName")})
+        Assert.Equal("7 Temple Road", XDocument.Parse(Field(r(1), "NomineeAdd")).Root.Element("ITEMDET").@ADDRESS1)
         Dim tasks = XDocument.Parse(r(1)).Descendants("TBLOMTASK").Skip(1)
         Assert.Equal({"CBOTitle|n|y", "TXTInitial|n|y", "TXTApplnLName|n|y"}, tasks.Select(Function(t) t.<CTLID>.Value & "|" & t.<ENABLE>.Value & "|" & t.<VISIBLE>.Value))
 
@@ -76,7 +76,7 @@ Public Class INSInstanceEntTests
         For i As Integer = 1 To 2
             Dim r() As String = Fetch("evOprtnTag", "N", "AcctID", "")
             Assert.Equal("-1", r(0))
-            Assert.Equal("1", Val(r(1), "AcctID"))
+            Assert.Equal("1", Field(r(1), "AcctID"))
         Next
         Assert.Equal("", Sql("SELECT LastValue FROM FRW_tSeq WHERE Purpose = @p0", "P01"))
 
@@ -98,7 +98,7 @@ Public Class INSInstanceEntTests
 
         ' A stale account number is replaced by the next one the product's sequence gives.
         r = SetToDB("CusID", "C002")
-        Assert.Equal("2", Val(r(1), "AcctID"))
+        Assert.Equal("2", Field(r(1), "AcctID"))
         Assert.Equal("C002", Inst("CusID", "P01", "2"))
         Assert.Equal("3", GridRows(r(1)).Single().@NominID)
 
@@ -164,7 +164,7 @@ Public Class INSInstanceEntTests
 
         r = Fetch("evOprtnTag", "G", "HDU_PK_ID", strPKID, "AcctLName", "")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Draft two", Val(r(1), "AcctLName"))
+        Assert.Equal("Draft two", Field(r(1), "AcctLName"))
         Assert.Equal("U", GridRows(r(1)).Single().@GrdRecStatus)
 
         r = SetToDB("evOprtnTag", "GC", "HDU_PK_ID", strPKID, "AcctLName", "Draft two", "NomineeDetails_GrdXml", Grid("1,Y,Sita Rao"))
@@ -175,7 +175,7 @@ Public Class INSInstanceEntTests
         ' The committed draft claimed its account number, so the next new instance gets the next one.
         r = SetToDB()
         Assert.Equal("-1", r(0))
-        Assert.Equal("2", Val(r(1), "AcctID"))
+        Assert.Equal("2", Field(r(1), "AcctID"))
     End Sub
 
     <Fact>
@@ -183,19 +183,19 @@ Public Class INSInstanceEntTests
         SetToDB()
         Dim r() As String = Fetch("evOprtnTag", "V", "AcctLName", "", "NomineeDetails_GrdXml", "")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Asha Rao", Val(r(1), "AcctLName"))
+        Assert.Equal("Asha Rao", Field(r(1), "AcctLName"))
         Dim nominee As XElement = GridRows(r(1)).Single()
         Assert.Equal("Kiran Rao", nominee.@ApplnLName)
         Assert.Equal("5 Park Lane", XDocument.Parse(nominee.@NomAdd).Root.Element("SAM_tAddDetl").@ADDRESS1)
-        Assert.Equal("12 Lake Road", XDocument.Parse(Val(r(1), "CusAdd")).Root.Element("ITEMDET").@ADDRESS1)
-        Assert.Equal("AUTHORISED|Y", Val(r(1), "evRecStatus") & "|" & Val(r(1), "evRecModifiedStatus"))
+        Assert.Equal("12 Lake Road", XDocument.Parse(Field(r(1), "CusAdd")).Root.Element("ITEMDET").@ADDRESS1)
+        Assert.Equal("AUTHORISED|Y", Field(r(1), "evRecStatus") & "|" & Field(r(1), "evRecModifiedStatus"))
 
         SetToDB(Approval)
         r = Fetch(Approval.Concat({"evOprtnTag", "M", "AcctLName", ""}).ToArray())
         Assert.Equal("-1", r(0))
-        Assert.Equal("Asha Rao", Val(r(1), "AcctLName"))
+        Assert.Equal("Asha Rao", Field(r(1), "AcctLName"))
         Assert.Equal("U", GridRows(r(1)).Single().@GrdRecStatus)
-        Assert.Equal("PENDING", Val(r(1), "evRecStatus"))
+        Assert.Equal("PENDING", Field(r(1), "evRecStatus"))
 
         r = Fetch(Approval.Concat({"evOprtnTag", "M", "evBrId", "002"}).ToArray())
         Assert.Equal("0", r(0))
@@ -211,12 +211,12 @@ Public Class INSInstanceEntTests
         SetToDB(Approval)
         Dim r() As String = Fetch(Approval.Concat({"evOprtnTag", "U", "HDU_PK_ID", Sql("SELECT PKID FROM FRW_tUnAuth"), "AcctLName", ""}).ToArray())
         Assert.Equal("-1", r(0))
-        Assert.Equal("Asha Rao", Val(r(1), "AcctLName"))
+        Assert.Equal("Asha Rao", Field(r(1), "AcctLName"))
 
         r = Screen().FnFetchFrmDB(Request(Approval.Concat({"evOprtnTag", "H", "HDU_PK_ID", "1"}).ToArray()).Replace("<DETAIL>", "<DETAIL><DEP_tDDCEntity><DBrID /></DEP_tDDCEntity>"), "False")
         Assert.Equal("-1", r(0))
         Assert.Equal("Asha Rao", XDocument.Parse(r(1)).Descendants("DEP_tDDCEntity").Single().<AcctLName>.Value)
-        Assert.Equal("12 Lake Road", XDocument.Parse(Val(r(1), "Address")).Root.Element("ITEMDET").@ADDRESS1)
+        Assert.Equal("12 Lake Road", XDocument.Parse(Field(r(1), "Address")).Root.Element("ITEMDET").@ADDRESS1)
 
         r = Fetch("evOprtnTag", "G", "HDU_PK_ID", "")
         Assert.Equal("0", r(0))

@@ -39,7 +39,7 @@ Public MustInherit Class ScreenTest
     ''' <summary>
     ''' The value of the first element named strName in the screen XML.
     ''' </summary>
-    Protected Shared Function Val(ByVal strXml As String, ByVal strName As String) As String
+    Protected Shared Function Field(ByVal strXml As String, ByVal strName As String) As String
         Return XDocument.Parse(strXml).Descendants(strName).First().Value
     End Function
 
