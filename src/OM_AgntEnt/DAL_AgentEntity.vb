@@ -9,6 +9,7 @@ Namespace DAL_AgntEnt
         Private ReadOnly objWELNONOGEN As New WELNONOGEN.clsWELNONOGEN()
         Private ReadOnly strKeys() As String = {"BrId", "AgentID"}
         Private Const AgentWhere As String = " FROM INS_tAgentEnt WHERE BrId = @p0 AND AgentID = @p1"
+        Private Const RecStatSelect As String = "SELECT SendToEdit, LstModBy, LstModDt" & AgentWhere
 
         Public Property ScrXmlSchema As String
 
@@ -80,14 +81,14 @@ Namespace DAL_AgntEnt
         ''' "1" with SendToEdit, LstModBy and LstModDt of the agent, else "0".
         ''' </summary>
         Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strAgentID As String) As String()
-            Return DAL_WELNONO.clsWELNONO.FnTableResult("1", "0", objDB.FuncGetTable(strUnqID, "SELECT SendToEdit, LstModBy, LstModDt" & AgentWhere, strBrID, strAgentID))
+            Return DAL_WELNONO.clsWELNONO.FnTableResult("1", "0", objDB.FuncGetTable(strUnqID, RecStatSelect, strBrID, strAgentID))
         End Function
 
         ''' <summary>
         ''' As FnFetchRecStat, with "-1" when found.
         ''' </summary>
         Public Function FnFetchUnRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strAgentID As String) As String()
-            Return DAL_WELNONO.clsWELNONO.FnTableResult("-1", "0", objDB.FuncGetTable(strUnqID, "SELECT SendToEdit, LstModBy, LstModDt" & AgentWhere, strBrID, strAgentID))
+            Return DAL_WELNONO.clsWELNONO.FnTableResult("-1", "0", objDB.FuncGetTable(strUnqID, RecStatSelect, strBrID, strAgentID))
         End Function
 
         ''' <summary>
