@@ -7,6 +7,10 @@ Public Class INSInstanceEntTests
 
     Private Shared ReadOnly Approval() As String = {"evMnuId", "INS02", "PrdID", "P02"}
 
+    Private Shared Function OnApproval(ByVal ParamArray pairs() As String) As String()
+        Return Approval.Concat(pairs).ToArray()
+    End Function
+
     Private Shared Function Screen() As OM_INSInstanceEnt
         Return New OM_INSInstanceEnt() With {.ScrXmlSchema = "", .ScrXmlCaption = Caption("INSInstanceEnt")}
     End Function
@@ -110,7 +114,7 @@ Public Class INSInstanceEntTests
     <Fact>
     Public Sub TwoLevelApprovalNeedsTwoCheckers()
         SetToDB(Approval)
-        Dim ApproveAs = Function(strUsr As String) SetToDB(Approval.Concat({"evOprtnTag", "A", "evUsrId", strUsr}).ToArray())
+        Dim ApproveAs = Function(strUsr As String) SetToDB(OnApproval("evOprtnTag", "A", "evUsrId", strUsr))
 
         Assert.Equal("P010:The | is already in use; a new | is given", Msgs(ApproveAs("MAKER1")(1)))
         Assert.Equal("P003:Record approved successfully.", Msgs(ApproveAs("CHECKER1")(1)))
@@ -128,13 +132,13 @@ Public Class INSInstanceEntTests
     <Fact>
     Public Sub RejectMarksTheQueuedInstanceRejected()
         SetToDB(Approval)
-        Dim r() As String = SetToDB(Approval.Concat({"evOprtnTag", "R", "evUsrId", "CHECKER1"}).ToArray())
+        Dim r() As String = SetToDB(OnApproval("evOprtnTag", "R", "evUsrId", "CHECKER1"))
         Assert.Equal("-1", r(0))
         Assert.Equal("P004:Record rejected successfully.", Msgs(r(1)))
         Assert.Equal("Y|N", Inst("Reject || '|' || SendtoEdit", "P02"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
 
-        r = SetToDB(Approval.Concat({"evOprtnTag", "R", "evUsrId", "CHECKER1"}).ToArray())
+        r = SetToDB(OnApproval("evOprtnTag", "R", "evUsrId", "CHECKER1"))
         Assert.Equal("0", r(0))
         Assert.Equal("Err006:The entry could not be rejected.", Msgs(r(1)))
     End Sub
@@ -191,13 +195,13 @@ Public Class INSInstanceEntTests
         Assert.Equal("AUTHORISED|Y", Field(r(1), "evRecStatus") & "|" & Field(r(1), "evRecModifiedStatus"))
 
         SetToDB(Approval)
-        r = Fetch(Approval.Concat({"evOprtnTag", "M", "AcctLName", ""}).ToArray())
+        r = Fetch(OnApproval("evOprtnTag", "M", "AcctLName", ""))
         Assert.Equal("-1", r(0))
         Assert.Equal("Asha Rao", Field(r(1), "AcctLName"))
         Assert.Equal("U", GridRows(r(1)).Single().@GrdRecStatus)
         Assert.Equal("PENDING", Field(r(1), "evRecStatus"))
 
-        r = Fetch(Approval.Concat({"evOprtnTag", "M", "evBrId", "002"}).ToArray())
+        r = Fetch(OnApproval("evOprtnTag", "M", "evBrId", "002"))
         Assert.Equal("0", r(0))
         Assert.Equal("P009:The record is waiting for approval in another branch.", Msgs(r(1)))
 
@@ -209,11 +213,11 @@ Public Class INSInstanceEntTests
     <Fact>
     Public Sub OpenByKeyReturnsTheQueuedEntryOrTheInstanceForDDC()
         SetToDB(Approval)
-        Dim r() As String = Fetch(Approval.Concat({"evOprtnTag", "U", "HDU_PK_ID", Sql("SELECT PKID FROM FRW_tUnAuth"), "AcctLName", ""}).ToArray())
+        Dim r() As String = Fetch(OnApproval("evOprtnTag", "U", "HDU_PK_ID", Sql("SELECT PKID FROM FRW_tUnAuth"), "AcctLName", ""))
         Assert.Equal("-1", r(0))
         Assert.Equal("Asha Rao", Field(r(1), "AcctLName"))
 
-        r = Screen().FnFetchFrmDB(Request(Approval.Concat({"evOprtnTag", "H", "HDU_PK_ID", "1"}).ToArray()).Replace("<DETAIL>", "<DETAIL><DEP_tDDCEntity><DBrID /></DEP_tDDCEntity>"), "False")
+        r = Screen().FnFetchFrmDB(Request(OnApproval("evOprtnTag", "H", "HDU_PK_ID", "1")).Replace("<DETAIL>", "<DETAIL><DEP_tDDCEntity><DBrID /></DEP_tDDCEntity>"), "False")
         Assert.Equal("-1", r(0))
         Assert.Equal("Asha Rao", XDocument.Parse(r(1)).Descendants("DEP_tDDCEntity").Single().<AcctLName>.Value)
         Assert.Equal("12 Lake Road", XDocument.Parse(Field(r(1), "Address")).Root.Element("ITEMDET").@ADDRESS1)
@@ -226,12 +230,12 @@ Public Class INSInstanceEntTests
     <Fact>
     Public Sub DeleteMarksTheInstanceDeletedAndDropsItsQueuedEntries()
         SetToDB(Approval)
-        Dim r() As String = Screen().FnDeleteFrmDB(Request(Approval.Concat({"evOprtnTag", "D"}).ToArray()), "False")
+        Dim r() As String = Screen().FnDeleteFrmDB(Request(OnApproval("evOprtnTag", "D")), "False")
         Assert.Equal("-1", r(0))
         Assert.Equal("P002:Record deleted successfully.", Msgs(r(1)))
         Assert.Equal("Y", Inst("DELETED", "P02"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
-        Assert.Equal("0", Screen().FnDeleteFrmDB(Request(Approval.Concat({"evOprtnTag", "D"}).ToArray()), "False")(0))
+        Assert.Equal("0", Screen().FnDeleteFrmDB(Request(OnApproval("evOprtnTag", "D")), "False")(0))
     End Sub
 
     <Fact>
