@@ -91,6 +91,14 @@ Public Class AgentEntityTests
         Assert.Equal("V023:Customer ID is already linked to an agent.", Msgs(r(1)))
         Assert.Equal("2", Sql("SELECT COUNT(*) FROM INS_tAgentEnt"))
         Assert.Equal("2", Sql("SELECT LastValue FROM FRW_tSeq WHERE Purpose = @p0", "AGENTID"))
+
+        ' An agent stored outside the sequence under the claimed ID fails the insert, and the answer says so.
+        Sql("INSERT INTO INS_tAgentEnt (BrId, AgentID, CusID) VALUES (@p0, @p1, @p2)", "001", "3", "C900")
+        r = SetToDB("CusID", "C003", "AgentID", "3")
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001:The record could not be saved.", Msgs(r(1)))
+        Assert.Equal("C900", Agent("CusID", "3"))
+        Assert.Equal("2", Sql("SELECT LastValue FROM FRW_tSeq WHERE Purpose = @p0", "AGENTID"))
     End Sub
 
     <Fact>

@@ -274,11 +274,10 @@ Public Class OM_AgentEntity
                 End If
 
                 ' The DAL puts its message XML in element 1, and that message becomes the one
-                ' shown to the user.
+                ' shown to the user. The status stays the insert's.
                 strerrmsg = StrLclRet(1)
                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTASKNAME", "LowLevel")
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                StrLclRet(0) = "-1"
                 Return StrLclRet
 
             ElseIf Mode = "MC" Then
