@@ -958,9 +958,12 @@ Public Class OM_INSInstanceEnt
                 ' transaction before the main-table update.
                 SelReturn = objuna.FnDelUnAuthRecs(strUnqID, strMnuID, strScrMVal, strlang)
                 If SelReturn(0) = "-1" Then
-                    objdal.FnsUpdINSInstanceEnt(strUnqID, XMLStr, strCusID, strBrID, strPrdID, strAcctID, StrScrId, StrTableName, allowoverride, False)
-                    SelReturn(0) = "-1"
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTTDepr.FNReadResource("P002", strlang, "MSG"), "")
+                    SelReturn = objdal.FnsUpdINSInstanceEnt(strUnqID, XMLStr, strCusID, strBrID, strPrdID, strAcctID, StrScrId, StrTableName, allowoverride, False)
+                    If SelReturn(0) = "-1" Then
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTTDepr.FNReadResource("P002", strlang, "MSG"), "")
+                    Else
+                        strerrmsg = SelReturn(1)
+                    End If
                     SelReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
                 Else
                     SelReturn(0) = "0"
@@ -968,8 +971,8 @@ Public Class OM_INSInstanceEnt
                     SelReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
 
                 End If
-                ' The commit happens only when the key validation and the pending-entry removal
-                ' both succeed. Otherwise the transaction is rolled back.
+                ' The commit happens only when the key validation, the pending-entry removal and
+                ' the main-table update all succeed. Otherwise the transaction is rolled back.
                 If SelReturn(0) = "-1" Then
                     objtxn.FuncCommitTransaction(strUnqID)
                     SelReturn1(0) = "-1"
@@ -1058,15 +1061,15 @@ Public Class OM_INSInstanceEnt
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then  'Checking Approval Level if operartion is for insert
                 SelRet = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                ' "0" means the menu has no approval level. The record is stamped as approved by
-                ' "Auto"; otherwise the last-approver fields are left empty.
+                ' "0" means the menu has no approval level. The record is stored approved, stamped
+                ' as approved by "Auto"; otherwise the last-approver fields are left empty.
                 If SelRet(0) = "0" Then
                     FnAssignToDS(dsTotal, "LSTAPPRVDBY", "Auto")
                     FnAssignToDS(dsTotal, "LSTAPPRVDDT", strLogDt)
-                    FnAssignToDS(dsTotal, "Approve", "N")
+                    FnAssignToDS(dsTotal, "Approve", "Y")
                     FnAssignToDS(dsTotal, "DELETED", "N")
                     FnAssignToDS(dsTotal, "Reject", "N")
-                    FnAssignToDS(dsTotal, "SendtoEdit", "Y")
+                    FnAssignToDS(dsTotal, "SendtoEdit", "N")
                     FnAssignToDS(dsTotal, "RVERSION", strLogDt)
                     FnAssignToDS(dsTotal, "LSTMODBY", strUsrID)
                     FnAssignToDS(dsTotal, "LSTMODDT", strLogDt)

@@ -95,7 +95,7 @@ Public Class INSInstanceEntTests
         Assert.Equal("-1", r(0))
         Assert.Equal(":Nominee ID is : 2 / P006:Record saved successfully.", Msgs(r(1)))
         Assert.Equal("2", GridRows(r(1)).Single().@NominID)
-        Assert.Equal("O|MAKER1|Auto|N", Inst("AccStatus || '|' || CrtdBy || '|' || LstApprvdBy || '|' || DELETED"))
+        Assert.Equal("O|MAKER1|Auto|N|Y|N", Inst("AccStatus || '|' || CrtdBy || '|' || LstApprvdBy || '|' || DELETED || '|' || Approve || '|' || SendtoEdit"))
         Assert.Equal("Kiran Rao", Sql("SELECT ApplnLName FROM DEP_tApplntNomneeDetl WHERE NominID = @p0", "2"))
         Assert.Equal("2", Sql("SELECT NominID FROM DEP_tAcctNominLnk WHERE BrID = @p0 AND PrdID = @p1 AND AcctID = @p2", "001", "P01", "1"))
         Assert.Equal("5 Park Lane|001|P01|1|Y", Sql("SELECT ADDRESS1 || '|' || REFID || '|' || APPROVE FROM SAM_tAddDetl WHERE PURPOSE = @p0 AND ID = @p1", "NOM", "2"))
@@ -192,7 +192,7 @@ Public Class INSInstanceEntTests
         Assert.Equal("Kiran Rao", nominee.@ApplnLName)
         Assert.Equal("5 Park Lane", XDocument.Parse(nominee.@NomAdd).Root.Element("SAM_tAddDetl").@ADDRESS1)
         Assert.Equal("12 Lake Road", XDocument.Parse(Field(r(1), "CusAdd")).Root.Element("ITEMDET").@ADDRESS1)
-        Assert.Equal("AUTHORISED|Y", Field(r(1), "evRecStatus") & "|" & Field(r(1), "evRecModifiedStatus"))
+        Assert.Equal("AUTHORISED|N", Field(r(1), "evRecStatus") & "|" & Field(r(1), "evRecModifiedStatus"))
 
         SetToDB(Approval)
         r = Fetch(OnApproval("evOprtnTag", "M", "AcctLName", ""))
@@ -230,7 +230,13 @@ Public Class INSInstanceEntTests
     <Fact>
     Public Sub DeleteMarksTheInstanceDeletedAndDropsItsQueuedEntries()
         SetToDB(Approval)
-        Dim r() As String = Screen().FnDeleteFrmDB(Request(OnApproval("evOprtnTag", "D")), "False")
+        ' A delete that updates no row fails and keeps the queued entry.
+        Dim r() As String = Screen().FnDeleteFrmDB(Request(OnApproval("evOprtnTag", "N")), "False")
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001:The record could not be saved.", Msgs(r(1)))
+        Assert.Equal("N|1", Inst("DELETED", "P02") & "|" & Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+
+        r = Screen().FnDeleteFrmDB(Request(OnApproval("evOprtnTag", "D")), "False")
         Assert.Equal("-1", r(0))
         Assert.Equal("P002:Record deleted successfully.", Msgs(r(1)))
         Assert.Equal("Y", Inst("DELETED", "P02"))
