@@ -1339,7 +1339,7 @@ Public Class OM_INSInstanceEnt
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If strItmVal <> "" Then
 
-                    DSet.Tables(0).Rows(i)(strItmName) = CType(strItmVal, String)
+                    DSet.Tables(0).Rows(i)(strItmName) = strItmVal
                 End If
             Next i
         Catch
@@ -1612,7 +1612,7 @@ Public Class OM_INSInstanceEnt
             Dim i As Integer
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(i)(ItmName) = CType(ItmVal, String)
+                    DSet.Tables(0).Rows(i)(ItmName) = ItmVal
                 End If
             Next i
         Catch

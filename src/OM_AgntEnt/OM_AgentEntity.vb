@@ -860,7 +860,7 @@ LABELNEXT:
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
         Try
             DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
-            DSet.Tables(0).Rows(0).Item(ItmName) = CType(ItmVal, String).ToString
+            DSet.Tables(0).Rows(0).Item(ItmName) = ItmVal
         Catch ex As Exception
             Throw
         End Try
@@ -927,7 +927,7 @@ LABELNEXT:
         Try
 
             DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
-            DSet.Tables(0).Rows(0).Item(ItmName) = CType(ItmVal, String).ToString
+            DSet.Tables(0).Rows(0).Item(ItmName) = ItmVal
         Catch ex As Exception
             Throw
         End Try
