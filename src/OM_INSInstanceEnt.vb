@@ -390,7 +390,6 @@ Public Class OM_INSInstanceEnt
 
 
             Dim dsGen As New DataSet
-            Dim dsGen1 As New DataSet
             With objSeqGen
                 dsGen = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID), "")
                 If dsGen.Tables.Count > 0 Then
@@ -408,7 +407,6 @@ Public Class OM_INSInstanceEnt
         Try
 
 
-            Dim dsGen As New DataSet
             Dim dsGen1 As New DataSet
             strBrID = dsOM.Tables("INS_tInstEnt").Rows(0)("BrId")
             strPrdID = dsOM.Tables("INS_tInstEnt").Rows(0)("PrdId")
@@ -437,7 +435,6 @@ Public Class OM_INSInstanceEnt
 
 
             Dim dsGen As New DataSet
-            Dim dsGen1 As New DataSet
             With objSeqGen
                 dsGen = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, ""), "")
                 If dsGen.Tables.Count > 0 Then
@@ -455,7 +452,6 @@ Public Class OM_INSInstanceEnt
         Try
 
 
-            Dim dsGen As New DataSet
             Dim dsGen1 As New DataSet
             strBrID = dsOM.Tables("INS_tInstEnt").Rows(0)("BrId")
             strPrdID = dsOM.Tables("INS_tInstEnt").Rows(0)("PrdId")
@@ -503,9 +499,7 @@ Public Class OM_INSInstanceEnt
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal allowoverride As String) As String()
         Try
             Dim dsTotal As New DataSet
-            Dim dsTotal1 As New DataSet
             Dim SelReturn() As String = New String(2) {}
-            Dim dsOM1 As New DataSet
             Dim i As Integer
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             StrScrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -823,7 +817,6 @@ Public Class OM_INSInstanceEnt
     Private Function FnFetchHDU(ByVal strUnqID As String, ByVal XMLstr As String) As String()
         Try
             Dim SelReturn() As String = New String(2) {}
-            Dim SelReturn1() As String = New String(2) {}
             Dim dsFetchNew As New DataSet
             Dim objTEntity As New DataTable("EntityTbl")
             Dim objTControl As New DataTable("TBLCONTROL")
@@ -1033,9 +1026,7 @@ Public Class OM_INSInstanceEnt
             Dim SelReturn1() As String = New String(2) {}
             Dim dsTotal As New DataSet, dsTotal1 As New DataSet
             Dim dsAdds As New DataSet
-            Dim dtAdds As New DataSet, dsOM1 As New DataSet
             Dim i As Integer
-            Dim struniqueid As String
             Dim strAccessDt As String, StrNomXml As String, strAcctNom As String
             Dim dsnom As New DataSet
             Dim dsnomCopy As New DataSet
@@ -1357,7 +1348,6 @@ Public Class OM_INSInstanceEnt
             Dim ApMsgID As String, UnAuthSelReturn() As String = New String(2) {}
             Dim i As Integer
             Dim SelReturn() As String = New String(2) {}
-            Dim AdrsStruct As String
             Dim tag1() As String = New String(2) {}
             dsFetPrim = New DataSet
             dsFetch = New DataSet
@@ -1479,7 +1469,6 @@ Public Class OM_INSInstanceEnt
     Private Function FnReject(ByVal strUnqID As String, ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As String()
         Try
             Dim SelReturn() As String = New String(2) {}
-            Dim dsGen As New DataSet
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             OprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
             strScrMVal = dsOM.Tables("INS_tInstEnt").Rows(0)("BrId") + "|"
@@ -1522,7 +1511,6 @@ Public Class OM_INSInstanceEnt
     Private Function FnSetUnAuthorize(ByVal Xmlstr As String, ByVal UnqID As String, ByVal Oprtn As String, _
     ByVal OprBrID As String, Optional ByVal ModDt As String = "", Optional ByVal ModBy As String = "") As String()
         Try
-            Dim SelReturn() As String = New String(2) {}
             Dim SelReturn1() As String = New String(2) {}
             Dim CusName As String
             CusName = dsOM.Tables("INS_tInstEnt").Rows(0)("AcctLName")
@@ -1625,7 +1613,7 @@ Public Class OM_INSInstanceEnt
     ''' </summary>
     Private Function FnChkRtnDS(ByVal DS As DataSet, ByVal XMLstr As String, Optional ByVal Oprtn As String = "") As String()
         Try
-            Dim dsFetchRet As New DataSet, dsRetRecSts As New DataSet
+            Dim dsRetRecSts As New DataSet
             Dim SelReturn() As String = New String(2) {}
             Dim CntWT As String
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)

@@ -502,7 +502,6 @@ Public Class OM_AgentEntity
             objuna.FuncInitComp()
             If Mode = "M" Then
 
-                Dim ds1 As New DataSet
                 objBL.ScrXmlSchema = Me._ScrXmlSchema
                 objBL.ScrXmlCaption = Me._ScrXmlCaption
 
@@ -624,7 +623,6 @@ Public Class OM_AgentEntity
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsnew, strerrmsg)
                 Return StrLclRet
             ElseIf Mode = "V" Then
-                Dim ds1 As New DataSet
                 objBL.ScrXmlSchema = Me._ScrXmlSchema
                 objBL.ScrXmlCaption = Me._ScrXmlCaption
                 StrLclRet = objdal.FuncSel_sAgent(struniqueid, AgentID, EntBrId)
@@ -753,7 +751,7 @@ LABELNEXT:
     '*******************added for address part
     Public Function FnCallFrmUIEvent(ByVal xmlstr As String, ByVal ctrlname As String, ByVal Eventname As String, ByVal blnAllowOverride As Boolean) As Object
         Try
-            Dim dssuc, dscusadd, dsadd As New DataSet
+            Dim dscusadd As New DataSet
             Dim StrRet(2) As String
             Dim strCusID, strBrId As String
             objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
@@ -871,7 +869,6 @@ LABELNEXT:
             Dim dsAdds As New DataSet
             Dim strAdds As String
             Dim StrChk(2) As String
-            Dim newtbl1 As New DataTable
 
 
             dsAdds = objTDll.FnXMLToDS(strAddsXml, "")
@@ -951,7 +948,7 @@ LABELNEXT:
     ''' </summary>
     Public Function FuncGenAgentCode(ByVal strunqid As String, ByVal strpurpose As String) As String
         Try
-            Dim ds, dscode As New DataSet
+            Dim ds As New DataSet
             With objseq
                 ds = objSys.FnXMLToDS(.GetNextValue(strunqid, strpurpose, ""), "")
                 If ds.Tables.Count > 0 Then
@@ -972,7 +969,7 @@ LABELNEXT:
     ''' </summary>
     Public Function FuncAgentIDChk(ByVal strunqid As String, ByVal strCurVal As String, ByVal strpurpose As String) As String
         Try
-            Dim ds, dscode As New DataSet
+            Dim dscode As New DataSet
             Dim strRetVal As String
             With objseq
                 dscode = objTDll.FnXMLToDS(.SetNextValue(strunqid, strCurVal, strpurpose, "", ""), "")
