@@ -537,9 +537,8 @@ Public Class OM_INSInstanceEnt
 
                         If dsnom.Tables.Count > 0 Then
                             dsAdds = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
-                            Dim StrXmlNom As String = dsTotal.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml")
 
-                            dsNominee = objTTDepr.FnXMLToDS(StrXmlNom, "")
+                            dsNominee = objTTDepr.FnXMLToDS(dsTotal.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                             dsnomCopy = dsNominee.Copy
                         End If
                     End If
@@ -556,9 +555,8 @@ Public Class OM_INSInstanceEnt
                                 ' each one to the user.
                                 If dsNominee.Tables(0).Rows(i)("IfExist") = "N" Then
                                     dsNominee.Tables(0).Rows(i)("NominID") = FnSetAutoNum(strUnqID, "NOM", "")
-                                    Dim StrEvt As String = dsNominee.Tables(0).Rows(i)("NominID")
                                     StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(Me._ScrXmlCaption, "DEP_tApplntNomneeDetl", "NominID")
-                                    StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, "| is : " & StrEvt)
+                                    StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, "| is : " & dsNominee.Tables(0).Rows(i)("NominID"))
                                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "", "PROCESS", StrMsgParam, "")
                                     ' dsnomCopy is a copy of dsNominee with the same row order, so
                                     ' index i addresses the same nominee in both. The rewritten
@@ -653,7 +651,6 @@ Public Class OM_INSInstanceEnt
             Dim SelRtnRecSts() As String = New String(2) {}
             Dim Retval() As String = New String(2) {}
             Dim SelReturn1() As String = New String(2) {}
-            Dim objInsEntity_DL As clsDAL_INSInstanceEnt = objdal
             Dim strBrID As String, StrNomBrId As String
             Dim n As Integer
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
@@ -688,7 +685,7 @@ Public Class OM_INSInstanceEnt
             End If
             If (strOPRTN = "M" And SelReturn(0) = "0") Or strOPRTN <> "M" Then
 
-                SelReturn = objInsEntity_DL.SelectEnty(strUnqID, strBrID, strPrdID, strAcctID, strCusID, StrScrId)
+                SelReturn = objdal.SelectEnty(strUnqID, strBrID, strPrdID, strAcctID, strCusID, StrScrId)
                 If SelReturn(0) = "-1" Then
 
                     dsFetch = objTTDepr.FnXMLToDS(SelReturn(1), "")
@@ -1027,7 +1024,7 @@ Public Class OM_INSInstanceEnt
             Dim dsTotal As New DataSet, dsTotal1 As New DataSet
             Dim dsAdds As New DataSet
             Dim i As Integer
-            Dim strAccessDt As String, StrNomXml As String, strAcctNom As String
+            Dim strAccessDt As String, strAcctNom As String
             Dim dsnom As New DataSet
             Dim dsnomCopy As New DataSet
             Dim dsNominee As New DataSet
@@ -1109,8 +1106,7 @@ Public Class OM_INSInstanceEnt
                 dsnom = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                 If dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml") <> "" Then
                     If dsnom.Tables.Count > 0 Then
-                        StrNomXml = dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml")
-                        dsNominee = objTTDepr.FnXMLToDS(StrNomXml, "")
+                        dsNominee = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                         dsnomCopy = dsNominee.Copy
                         For i = 0 To dsNominee.Tables(0).Rows.Count - 1
                             ' On modify, a number is drawn only when the nominee is new and still
@@ -1118,9 +1114,8 @@ Public Class OM_INSInstanceEnt
                             ' number.
                             If dsNominee.Tables(0).Rows(i)("IfExist") = "N" And Trim(dsNominee.Tables(0).Rows(i)("NominID")) = "" Then
                                 dsNominee.Tables(0).Rows(i)("NominID") = FnSetAutoNum(strUnqID, "NOM", "")
-                                Dim StrEvt As String = dsNominee.Tables(0).Rows(i)("NominID")
                                 StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(Me._ScrXmlCaption, "DEP_tApplntNomneeDetl", "NominID")
-                                StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, "| is : " & StrEvt)
+                                StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, "| is : " & dsNominee.Tables(0).Rows(i)("NominID"))
                                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "", "PROCESS", StrMsgParam, "")
                                 dsnomCopy.Tables(0).Rows(i)("NominID") = dsNominee.Tables(0).Rows(i)("NominID")
                             End If
@@ -1147,8 +1142,7 @@ Public Class OM_INSInstanceEnt
                     dsnom = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                     If dsnom.Tables.Count > 0 Then
                         dsAdds = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
-                        StrNomXml = dsTotal1.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml")
-                        dsNominee = objTTDepr.FnXMLToDS(StrNomXml, "")
+                        dsNominee = objTTDepr.FnXMLToDS(dsTotal1.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                         dsnomCopy = dsNominee.Copy
                     End If
                 End If
@@ -1384,9 +1378,7 @@ Public Class OM_INSInstanceEnt
                     ' Column 5 of TBLCONTROL is read by position and must hold the nominee grid
                     ' XML with NominID and GrdRecStatus columns. Reordering the TBLCONTROL columns
                     ' in the screen schema changes what is read here.
-                    Dim LIstData As String = dsOMcopy.Tables("TBLCONTROL").Rows(0)(5)
-                    Dim StrXmlNom As String = LIstData
-                    dsnomCopy = objTTDepr.FnXMLToDS(StrXmlNom, "")
+                    dsnomCopy = objTTDepr.FnXMLToDS(dsOMcopy.Tables("TBLCONTROL").Rows(0)(5), "")
 
 
                     For i = 0 To dsnomCopy.Tables(0).Rows.Count - 1
@@ -1625,9 +1617,7 @@ Public Class OM_INSInstanceEnt
                 If DS.Tables(0).Rows.Count > 0 Then
                     ' The first cell of the stored row holds the whole saved screen XML, which
                     ' replaces dsOM.
-                    Dim StrRecXml As String = DS.Tables(0).Rows(0)(0)
-                    DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(StrRecXml, "")
+                    DS = objTTDepr.FnXMLToDS(DS.Tables(0).Rows(0)(0), "")
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
 
@@ -1642,16 +1632,12 @@ Public Class OM_INSInstanceEnt
                             SelReturn(0) = "-1"
                             Dim i As Integer
 
-                            Dim dsOM1 As New DataSet
-                            Dim StrProc As String
                             Dim dsProc As New DataSet
-                            dsOM1 = dsOM.Copy()
 
                             Dim tag1() As String = New String(2) {}
                             ' TBLCONTROL is read by position again. Column 5 must be the nominee
                             ' grid, with the same layout FnApprove expects.
-                            StrProc = dsOM1.Tables("TBLCONTROL").Rows(0)(5)
-                            dsProc = objTTDepr.FnXMLToDS(StrProc, "")
+                            dsProc = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(5), "")
                             For i = 0 To dsProc.Tables(0).Rows.Count - 1
                                 tag1 = objdal.chkNomneID(strUnqID, dsProc.Tables(0).Rows(i)("NominID"))
                                 If tag1(1) = "-1" Then

@@ -175,7 +175,6 @@ Public Class OM_AgentEntity
             ' by a bar. For example, BrId "001" and AgentID "A100" give "001|A100". It has to be
             ' rebuilt whenever AgentID changes.
             strScrMnVal = ds.Tables("INS_tAgentEnt").Rows(0).Item("BrId") + "|" + ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID")
-            passval = objTDll.FnDSToXML(ds)
             strconn = objBbkConfig.GetCnStr
             tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
             ' All branches run inside this one transaction. Each branch commits only when its
@@ -815,13 +814,12 @@ LABELNEXT:
                 End If
             Else
                 'code here added for validation
-                Dim StrMsgParam, strerrmsg1, strparamount As String
+                Dim StrMsgParam, strerrmsg1 As String
 
                 StrMsgParam = clsXMLMessage.FnReadCaption(Me.ScrXmlCaption, "INS_tAgentEnt", "CusID")
                 strerrmsg1 = objTDll.FNReadResource("V025", "en-US", "MSG")
 
-                strparamount = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V025", "VALIDATION", strparamount, "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V025", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1), "")
                 StrRet(0) = "1"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 objtxn.FuncCloseConnection(struniqueid)
