@@ -1375,10 +1375,8 @@ Public Class OM_INSInstanceEnt
                     Dim dsnomCopy As New DataSet
 
 
-                    ' Column 5 of TBLCONTROL is read by position and must hold the nominee grid
-                    ' XML with NominID and GrdRecStatus columns. Reordering the TBLCONTROL columns
-                    ' in the screen schema changes what is read here.
-                    dsnomCopy = objTTDepr.FnXMLToDS(dsOMcopy.Tables("TBLCONTROL").Rows(0)(5), "")
+                    ' The nominee grid must have NominID and GrdRecStatus columns.
+                    dsnomCopy = objTTDepr.FnXMLToDS(dsOMcopy.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
 
 
                     For i = 0 To dsnomCopy.Tables(0).Rows.Count - 1
@@ -1391,7 +1389,7 @@ Public Class OM_INSInstanceEnt
                             dsnomCopy.Tables(0).Rows(i)("GrdRecStatus") = "NI"
                         End If
                     Next
-                    dsOMcopy.Tables("TBLCONTROL").Rows(0)(5) = objTDll.FnDSToXML(dsnomCopy)
+                    dsOMcopy.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml") = objTDll.FnDSToXML(dsnomCopy)
 
 
                     ' Column 0 of the unauthorised row holds the stored screen XML, parsed above,
@@ -1635,9 +1633,7 @@ Public Class OM_INSInstanceEnt
                             Dim dsProc As New DataSet
 
                             Dim tag1() As String = New String(2) {}
-                            ' TBLCONTROL is read by position again. Column 5 must be the nominee
-                            ' grid, with the same layout FnApprove expects.
-                            dsProc = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(5), "")
+                            dsProc = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                             For i = 0 To dsProc.Tables(0).Rows.Count - 1
                                 tag1 = objdal.chkNomneID(strUnqID, dsProc.Tables(0).Rows(i)("NominID"))
                                 If tag1(1) = "-1" Then
@@ -1646,7 +1642,7 @@ Public Class OM_INSInstanceEnt
                                     dsProc.Tables(0).Rows(i)("GrdRecStatus") = "NI"
                                 End If
                             Next
-                            dsOM.Tables("TBLCONTROL").Rows(0)(5) = objTDll.FnDSToXML(dsProc)
+                            dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml") = objTDll.FnDSToXML(dsProc)
 
 
                             objDALBSy.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stroprbrid, "N", "N")
