@@ -1310,17 +1310,17 @@ Public Class OM_INSInstanceEnt
         End Try
     End Function
     Private Function FnAssignToDSApp(ByRef DSet As DataSet, ByVal strItmName As String, ByVal strItmVal As String)
-        Dim flag As Boolean = False, i As Integer
+        Dim blnColFound As Boolean = False, i As Integer
         Try
             ' Unlike FnAssignToDS, an existing column is reused, so this version may be called
             ' repeatedly with the same name. An empty value leaves the existing cells as they are.
             For i = 0 To DSet.Tables(0).Columns.Count - 1
                 If DSet.Tables(0).Columns(i).ColumnName = strItmName Then
-                    flag = True
+                    blnColFound = True
                     Exit For
                 End If
             Next
-            If flag = False Then DSet.Tables(0).Columns.Add(strItmName, Type.GetType("System.String"))
+            If blnColFound = False Then DSet.Tables(0).Columns.Add(strItmName, Type.GetType("System.String"))
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If strItmVal <> "" Then
 
@@ -1342,7 +1342,7 @@ Public Class OM_INSInstanceEnt
             Dim ApMsgID As String, UnAuthSelReturn() As String = New String(2) {}
             Dim i As Integer
             Dim SelReturn() As String = New String(2) {}
-            Dim tag1() As String = New String(2) {}
+            Dim DALReturn() As String = New String(2) {}
             dsFetPrim = New DataSet
             dsFetch = New DataSet
             dsChk = New DataSet
@@ -1382,8 +1382,8 @@ Public Class OM_INSInstanceEnt
                     For i = 0 To dsnomCopy.Tables(0).Rows.Count - 1
                         ' The existence flag is taken from element 1 of chkNomneID. "-1" marks the
                         ' nominee "U"; anything else marks it "NI".
-                        tag1 = objdal.chkNomneID(strUnqID, dsnomCopy.Tables(0).Rows(i)("NominID"))
-                        If tag1(1) = "-1" Then
+                        DALReturn = objdal.chkNomneID(strUnqID, dsnomCopy.Tables(0).Rows(i)("NominID"))
+                        If DALReturn(1) = "-1" Then
                             dsnomCopy.Tables(0).Rows(i)("GrdRecStatus") = "U"
                         Else
                             dsnomCopy.Tables(0).Rows(i)("GrdRecStatus") = "NI"
@@ -1605,9 +1605,9 @@ Public Class OM_INSInstanceEnt
         Try
             Dim dsRetRecSts As New DataSet
             Dim SelReturn() As String = New String(2) {}
-            Dim CntWT As String
+            Dim strCurPKID As String
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
-            CntWT = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
+            strCurPKID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strScrMVal = dsOM.Tables("INS_tInstEnt").Rows(0)("BrId") + "|"
             strScrMVal = strScrMVal + dsOM.Tables("INS_tInstEnt").Rows(0)("PrdID") + "|"
             strScrMVal += dsOM.Tables("INS_tInstEnt").Rows(0)("AcctID")
@@ -1623,7 +1623,7 @@ Public Class OM_INSInstanceEnt
                             dsOM = DS.Copy
                             ' The current HDU_PK_ID is put back into the restored data, so a later
                             ' save or delete acts on the entry that was opened.
-                            dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = CntWT
+                            dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strCurPKID
 
 
                             'Transfer of Nominee SignatoryDetails
@@ -1632,11 +1632,11 @@ Public Class OM_INSInstanceEnt
 
                             Dim dsProc As New DataSet
 
-                            Dim tag1() As String = New String(2) {}
+                            Dim DALReturn() As String = New String(2) {}
                             dsProc = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NomineeDetails_GrdXml"), "")
                             For i = 0 To dsProc.Tables(0).Rows.Count - 1
-                                tag1 = objdal.chkNomneID(strUnqID, dsProc.Tables(0).Rows(i)("NominID"))
-                                If tag1(1) = "-1" Then
+                                DALReturn = objdal.chkNomneID(strUnqID, dsProc.Tables(0).Rows(i)("NominID"))
+                                If DALReturn(1) = "-1" Then
                                     dsProc.Tables(0).Rows(i)("GrdRecStatus") = "U"
                                 Else
                                     dsProc.Tables(0).Rows(i)("GrdRecStatus") = "NI"
@@ -1652,9 +1652,9 @@ Public Class OM_INSInstanceEnt
                             strAcctID = dsOM.Tables("INS_tInstEnt").Rows(0)("AcctID")
                             ' Record status fields are refreshed from the main tables even when
                             ' the screen shows a pending or draft copy.
-                            tag1 = objdal.FnFetchRecStatus(strUnqID, strBrID, strPrdID, strAcctID)
-                            If tag1(0) = "-1" Then
-                                dsRetRecSts = objTTDepr.FnXMLToDS(tag1(1), "")
+                            DALReturn = objdal.FnFetchRecStatus(strUnqID, strBrID, strPrdID, strAcctID)
+                            If DALReturn(0) = "-1" Then
+                                dsRetRecSts = objTTDepr.FnXMLToDS(DALReturn(1), "")
                                 objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRetRecSts.Tables(0).Rows(0)("SendToEdit"))
                                 objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRetRecSts.Tables(0).Rows(0)("LstModBy"))
                                 objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRetRecSts.Tables(0).Rows(0)("LstModDt"))

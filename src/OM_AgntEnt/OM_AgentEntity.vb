@@ -214,14 +214,14 @@ Public Class OM_AgentEntity
                     Return StrLclRet
                 Else
                     ' changes in sequence genearation code changes start
-                    Dim Id1 As String
+                    Dim strClaimedID As String
                     If StrLclRet(0) = "-1" Then
                         ''code to resolve the draft resolve issue in agent entry screen--AgentId issue
                         StrLclRet = objuna.FnChkApprv(struniqueid, strScreen)
                         'end
-                        Id1 = FuncAgentIDChk(struniqueid, AgentID, "AGENTID")
-                        If ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID") <> Id1 Then
-                            ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID") = Id1
+                        strClaimedID = FuncAgentIDChk(struniqueid, AgentID, "AGENTID")
+                        If ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID") <> strClaimedID Then
+                            ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID") = strClaimedID
                             strscreenxml = objTDll.FnDSToXML(ds)
                             strScrMnVal = ds.Tables("INS_tAgentEnt").Rows(0).Item("BrId") + "|" + ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID")
                             Dim strCap As String
@@ -230,7 +230,7 @@ Public Class OM_AgentEntity
                             ' For example, a caption of "Agent ID" becomes "Agent ID|Agent ID".
                             ' The new ID is then appended after " : ".
                             strCap = clsXMLMessage.FnAssgnMsgParam(strCap + "|" + strCap, objTDll.FNReadResource("P010", strlang, "MSG"))
-                            strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", strCap + " : " + Id1, "")
+                            strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", strCap + " : " + strClaimedID, "")
                         End If
 
                         If StrLclRet(0) = "0" Then
@@ -479,7 +479,7 @@ Public Class OM_AgentEntity
         Try
             Dim AgentID As String
             Dim BrId As String
-            Dim DS2 As New DataSet
+            Dim dsUnAuth As New DataSet
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
             Dim EntBrId As String = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBrId")
             Mode = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
@@ -512,44 +512,44 @@ Public Class OM_AgentEntity
 
 
                     ''newly added part for SAM_tAddDetl in mandatry fields format
-                    Dim ds21 As New DataSet
-                    Dim ds111 As New DataSet
+                    Dim dsFetched As New DataSet
+                    Dim dsScreen As New DataSet
                     Dim newtbl As New DataTable
-                    ds21 = objTDll.FnXMLToDS(StrLclRet(1), "")
-                    ' The copy must be taken before INS_tAgentEnt is removed from ds21 further
-                    ' down. This way, ds111 keeps the agent row while HdnControl carries only the
+                    dsFetched = objTDll.FnXMLToDS(StrLclRet(1), "")
+                    ' The copy must be taken before INS_tAgentEnt is removed from dsFetched further
+                    ' down. This way, dsScreen keeps the agent row while HdnControl carries only the
                     ' address rows.
-                    ds111 = ds21.Copy()
+                    dsScreen = dsFetched.Copy()
 
                     ' Copies are needed because a DataTable can belong to only one DataSet. Adding
                     ' ds's own tables would throw.
                     newtbl = ds.Tables("TBLCONTROL").Copy()
-                    ds111.Tables.Add(newtbl)
+                    dsScreen.Tables.Add(newtbl)
                     newtbl = ds.Tables("TBLCONTROLDEF").Copy()
-                    ds111.Tables.Add(newtbl)
+                    dsScreen.Tables.Add(newtbl)
                     newtbl = ds.Tables("TBLOMTASK").Copy()
-                    ds111.Tables.Add(newtbl)
-                    ds21.Tables.Remove("INS_tAgentEnt")
+                    dsScreen.Tables.Add(newtbl)
+                    dsFetched.Tables.Remove("INS_tAgentEnt")
 
                     ' Code Added to resolve the draft-logid issue 
-                    ds21.Tables("SAM_tAddDetl").TableName = "ITEMDET"
-                    ds21.DataSetName = "NewDataSet" 'Added to Support old functions
-                    ds111.Tables("TBLCONTROL").Rows(0).Item("HdnControl") = objTDll.FnXMLInAttrFrmt(ds21)
-                    ds111.Tables("TBLCONTROL").Rows(0).Item("HdnReadOnly") = "Y"
+                    dsFetched.Tables("SAM_tAddDetl").TableName = "ITEMDET"
+                    dsFetched.DataSetName = "NewDataSet" 'Added to Support old functions
+                    dsScreen.Tables("TBLCONTROL").Rows(0).Item("HdnControl") = objTDll.FnXMLInAttrFrmt(dsFetched)
+                    dsScreen.Tables("TBLCONTROL").Rows(0).Item("HdnReadOnly") = "Y"
                     ' Code added for getting the recorde status
                     ObjWELNONO.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, EntBrId, "Y", "N")
-                    Dim ds3 As New DataSet
+                    Dim dsstat As New DataSet
                     StrLclRet = objdal.FnFetchRecStat(struniqueid, BrId, AgentID)
                     ' FnFetchRecStat signals a found row with "1". FnFetchUnRecStat below signals
                     ' it with "-1".
                     If StrLclRet(0) = "1" Then
-                        ds3 = objTDll.FnXMLToDS(StrLclRet(1), "")
-                        objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", ds3.Tables(0).Rows(0).Item("SendToEdit"))
-                        objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evModifiedBy", ds3.Tables(0).Rows(0).Item("LstModBy"))
-                        objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evModifiedDate", ds3.Tables(0).Rows(0).Item("LstModDt"))
+                        dsstat = objTDll.FnXMLToDS(StrLclRet(1), "")
+                        objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsstat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsstat.Tables(0).Rows(0).Item("LstModBy"))
+                        objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsstat.Tables(0).Rows(0).Item("LstModDt"))
 
                     End If
-                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds111, strerrmsg)
+                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsScreen, strerrmsg)
                     StrRet(0) = "-1"
                     Return StrRet
                 Else
@@ -568,8 +568,8 @@ Public Class OM_AgentEntity
                 End If
                 ''code ends here
 
-                DS2 = objTDll.FnXMLToDS(StrLclRet(1), "")
-                dss1 = objTDll.FnXMLToDS(DS2.Tables(0).Rows(0).Item(0), "")
+                dsUnAuth = objTDll.FnXMLToDS(StrLclRet(1), "")
+                dss1 = objTDll.FnXMLToDS(dsUnAuth.Tables(0).Rows(0).Item(0), "")
                 'code here added on 05-02-2010 to popup exception event for nodata or data
                 If ds.Tables(0).Rows.Count > 0 Then
                     'code added for getting the rec status
@@ -630,25 +630,25 @@ Public Class OM_AgentEntity
                 ' status is treated as data.
                 If StrLclRet(0) <> "1" Then
 
-                    Dim ds21, ds11 As New DataSet
+                    Dim dsFetched, dsScreen As New DataSet
                     Dim newtbl As New DataTable
-                    ds21 = objTDll.FnXMLToDS(StrLclRet(1), "")
+                    dsFetched = objTDll.FnXMLToDS(StrLclRet(1), "")
 
-                    ds11 = ds21.Copy()
+                    dsScreen = dsFetched.Copy()
                     newtbl = ds.Tables("TBLCONTROL").Copy()
-                    ds11.Tables.Add(newtbl)
+                    dsScreen.Tables.Add(newtbl)
 
                     newtbl = ds.Tables("TBLCONTROLDEF").Copy()
-                    ds11.Tables.Add(newtbl)
+                    dsScreen.Tables.Add(newtbl)
                     newtbl = ds.Tables("TBLOMTASK").Copy()
-                    ds11.Tables.Add(newtbl)
-                    ds21.Tables.Remove("INS_tAgentEnt")
+                    dsScreen.Tables.Add(newtbl)
+                    dsFetched.Tables.Remove("INS_tAgentEnt")
                     ' Code Added to resolve the draft-logid issue 
-                    ds21.Tables("SAM_tAddDetl").TableName = "ITEMDET"
-                    ds21.DataSetName = "NewDataSet" 'Added to Support old functions
-                    ds11.Tables("TBLCONTROL").Rows(0).Item("HdnControl") = objTDll.FnXMLInAttrFrmt(ds21)
-                    ds11.Tables("TBLCONTROL").Rows(0).Item("HdnReadOnly") = "Y"
-                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds11, strerrmsg)
+                    dsFetched.Tables("SAM_tAddDetl").TableName = "ITEMDET"
+                    dsFetched.DataSetName = "NewDataSet" 'Added to Support old functions
+                    dsScreen.Tables("TBLCONTROL").Rows(0).Item("HdnControl") = objTDll.FnXMLInAttrFrmt(dsFetched)
+                    dsScreen.Tables("TBLCONTROL").Rows(0).Item("HdnReadOnly") = "Y"
+                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsScreen, strerrmsg)
                     StrRet(0) = "-1"
                     Return StrRet
                 Else
