@@ -645,7 +645,6 @@ Public Class OM_INSInstanceEnt
             Dim dtApplnt As New DataTable("DEP_tApplntNomneeDetl")
             Dim dtNom As New DataTable("DEP_tApplntNomneeDetl")
             Dim objTControl As New DataTable("TBLCONTROL")
-            Dim objTAdd As New DataTable("SAM_tAddDetl")
             Dim TblControlDef As New DataTable("TBLCONTROLDEF")
             Dim dsRetRecSts As New DataSet
             Dim SelRtnRecSts() As String = New String(2) {}
@@ -658,7 +657,6 @@ Public Class OM_INSInstanceEnt
             OprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
 
             objTEntity = dsOM.Tables("INS_tInstEnt").Copy
-            objTAdd = dsOM.Tables("TBLCONTROL").Copy
             TblControlDef = dsOM.Tables("TBLCONTROLDEF").Copy
             stroprbrid = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             ' The record key is BrId, PrdID and AcctID joined by "|"; for example "001", "10" and
