@@ -407,17 +407,17 @@ Public Class OM_INSInstanceEnt
         Try
 
 
-            Dim dsGen1 As New DataSet
+            Dim dsSet As New DataSet
             strBrID = dsOM.Tables("INS_tInstEnt").Rows(0)("BrId")
             strPrdID = dsOM.Tables("INS_tInstEnt").Rows(0)("PrdId")
             With objseq
-                dsGen1 = objTTDepr.FnXMLToDS(.SetNextValue(strUniqueID, strCurVal, strPrdID, "", strBrID), "")
+                dsSet = objTTDepr.FnXMLToDS(.SetNextValue(strUniqueID, strCurVal, strPrdID, "", strBrID), "")
                 ' The sequence purpose is the product ID read from dsOM, and the branch also comes
                 ' from dsOM, so strPurpose and strBrID passed in do not choose the sequence. A
                 ' "Changed" value other than "0" means the number shown on screen was replaced,
                 ' and the new value is returned.
-                If dsGen1.Tables(0).Rows(0)("Changed") <> "0" Then
-                    Return dsGen1.Tables(0).Rows(0)("Value")
+                If dsSet.Tables(0).Rows(0)("Changed") <> "0" Then
+                    Return dsSet.Tables(0).Rows(0)("Value")
                 Else
                     Return strCurVal
                 End If
@@ -452,13 +452,13 @@ Public Class OM_INSInstanceEnt
         Try
 
 
-            Dim dsGen1 As New DataSet
+            Dim dsSet As New DataSet
             strBrID = dsOM.Tables("INS_tInstEnt").Rows(0)("BrId")
             strPrdID = dsOM.Tables("INS_tInstEnt").Rows(0)("PrdId")
             With objseq
-                dsGen1 = objTTDepr.FnXMLToDS(.SetNextValue(strUniqueID, strCurVal, strPurpose, "", strBrID), "")
-                If dsGen1.Tables(0).Rows(0)("Changed") <> "0" Then
-                    Return dsGen1.Tables(0).Rows(0)("Value")
+                dsSet = objTTDepr.FnXMLToDS(.SetNextValue(strUniqueID, strCurVal, strPurpose, "", strBrID), "")
+                If dsSet.Tables(0).Rows(0)("Changed") <> "0" Then
+                    Return dsSet.Tables(0).Rows(0)("Value")
                 Else
                     Return strCurVal
                 End If
