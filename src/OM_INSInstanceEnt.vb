@@ -757,9 +757,9 @@ Public Class OM_INSInstanceEnt
                         End If
                     End If
                 End If
-                Dim objTAdd1 As New DataTable
-                objTAdd1 = dsOM.Tables("SAM_tAddDetl").Copy
-                objTAdd1.TableName = "SAM_tAddDetl"
+                Dim objTAdd As New DataTable
+                objTAdd = dsOM.Tables("SAM_tAddDetl").Copy
+                objTAdd.TableName = "SAM_tAddDetl"
                 ' dsOM is rebuilt only when the customer address step set "-1". It takes dtNom,
                 ' the incoming nominee table; the fetched nominees travel in the TBLCONTROL grid.
                 If SelReturn1(0) = "-1" Then
@@ -767,7 +767,7 @@ Public Class OM_INSInstanceEnt
                     dsOM.Tables.Add(objTEntity)
                     dsOM.Tables.Add(objTControl)
                     dsOM.Tables.Add(dtNom)
-                    dsOM.Tables.Add(objTAdd1)
+                    dsOM.Tables.Add(objTAdd)
                     dsOM.DataSetName = "DETAIL"
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stroprbrid, "Y", "N")
 
