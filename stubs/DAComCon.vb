@@ -145,7 +145,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
                     " WHERE " & String.Join(" AND ", keys.Select(Function(k, i) FnQuote(k) & " = @p" & (names.Count + i)))
                 values.AddRange(keys.Select(Function(k) row(k)))
             End If
-            Return FnRun(key, strSql, Nothing, values, Function(objCmd) objCmd.ExecuteNonQuery())
+            Return FuncExecute(key, strSql, values.ToArray())
         End Function
 
         ''' <summary>
