@@ -39,10 +39,10 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
                     Next
                 End If
                 objXml.WriteEndElement()
-                Dim strName1 As String = ds.DataSetName
+                Dim strOldName As String = ds.DataSetName
                 ds.DataSetName = "DETAIL"
                 ds.WriteXml(objXml)
-                ds.DataSetName = strName1
+                ds.DataSetName = strOldName
                 objXml.WriteRaw(If(String.IsNullOrEmpty(strerrmsg), "<MESSAGES />", strerrmsg))
                 objXml.WriteEndElement()
             End Using

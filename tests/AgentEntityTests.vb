@@ -66,9 +66,9 @@ Public Class AgentEntityTests
         Next
         Assert.Equal("", Sql("SELECT LastValue FROM FRW_tSeq WHERE Purpose = @p0", "AGENTID"))
 
-        Dim r2() As String = Fetch("evOprtnTag", "N", "BrId", "009")
-        Assert.Equal("0", r2(0))
-        Assert.Equal("V001:Branch ID is not valid.", Msgs(r2(1)))
+        Dim rInvalid() As String = Fetch("evOprtnTag", "N", "BrId", "009")
+        Assert.Equal("0", rInvalid(0))
+        Assert.Equal("V001:Branch ID is not valid.", Msgs(rInvalid(1)))
     End Sub
 
     <Fact>

@@ -84,9 +84,9 @@ Public Class INSInstanceEntTests
         Next
         Assert.Equal("", Sql("SELECT LastValue FROM FRW_tSeq WHERE Purpose = @p0", "P01"))
 
-        Dim r2() As String = Fetch("evOprtnTag", "N", "PrdID", "P99", "BrID", "009")
-        Assert.Equal("0", r2(0))
-        Assert.Equal("V001:Branch ID is not valid. / V001:Product ID is not valid.", Msgs(r2(1)))
+        Dim rInvalid() As String = Fetch("evOprtnTag", "N", "PrdID", "P99", "BrID", "009")
+        Assert.Equal("0", rInvalid(0))
+        Assert.Equal("V001:Branch ID is not valid. / V001:Product ID is not valid.", Msgs(rInvalid(1)))
     End Sub
 
     <Fact>
