@@ -1,5 +1,5 @@
--- Tables of the two screens and the masters they read. Every column but the keys' counters is
--- TEXT NOT NULL DEFAULT '', so no read gives a null.
+-- Tables of the two screens and the masters they read. Every column is TEXT NOT NULL, and all
+-- but the single-column keys default to '', so no read gives a null.
 CREATE TABLE SAM_tBrMst (
     BrId TEXT NOT NULL PRIMARY KEY,
     BrName TEXT NOT NULL DEFAULT ''
