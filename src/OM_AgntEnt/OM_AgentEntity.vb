@@ -59,58 +59,40 @@ Public Class OM_AgentEntity
     Private objseq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator()
     Private objBConfg As New WELNONOFRW.FRW.CBS_Config.CBS_Config
     'Global Varaible Declartion
-    Dim Returnval As String
-    Dim strFetch As String
     Dim strerrmsg As String
     Private _ScrXmlSchema As String
     Private _ScrXmlCaption As String
     Dim strconn As String
     Dim StrRet(2) As String
-    Dim StrLRet(2) As String
     Dim strScreen As String
     Dim LoginTime As String
-    Dim StrLclRet(2), StrLclRet1(2) As String
+    Dim StrLclRet(2) As String
     Dim strCrtdBy As String
     Dim strCrtdDt As String
     'added for Address required logic purpose
     Dim struniqueid As String
     Dim strScrMnVal As String
-    Dim strmode As String
     Dim strscreenxml As String
-    Dim strMsgID, strlang, passval, strScrChangXML, strapprove As String
+    Dim strMsgID, strlang, strScrChangXML, strapprove As String
     Dim strPKID As String
     Dim Mode As String
     Dim strtxnflag As String
-    Dim strCrtdDtTm As String
-    Dim straddress1 As String
-    Dim straddress As String
-    Dim count As Integer
     'End of Address required logic purpose
     Dim tranmode1, tranmode2 As Boolean
     Dim _ParentMnuId As String 'Temp Variable
-    Dim strTblName As String 'Used for Caption in Msg
-    Dim resbol() As String 'Used in Sp Flow 'for service Description only
     Dim StrMsgParam As String 'used in sp flow
     Dim strerrmsg1 As String 'used in sp flow
     Dim strTxnFlg As String = "N"
     Dim strXML As String
     Dim strScrID As String
     Dim strUsrID As String
-    Dim strOPRTN As String
     Dim strMnuID As String
-    Dim strKeyID As String
-    Dim StringXml As String
-    Dim strKyFlds As String
-    Dim strScrMVal As String
-    Dim strDtTime, stracctid, strbusnsdt, strdisplayFlds As String
+    Dim strDtTime As String
     Dim dsby As New DataSet
-    Dim ds1, dssupd, dsdraft, dss, dssnew As New DataSet
-    Dim DsSel As New DataSet
+    Dim ds1, dssupd, dss As New DataSet
     Dim dsnew As New DataSet
-    Dim dt As New DataTable
     Dim ds As DataSet
-    Dim dsobj, Dsparam, dsxml, dss1 As New DataSet
-    Dim colparam As Collection
+    Dim dss1 As New DataSet
     Dim ColnEntVar() As Collection
 
 
