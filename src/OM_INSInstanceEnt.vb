@@ -12,16 +12,12 @@ Public Class OM_INSInstanceEnt
     Dim objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Dim objBConfg As New WELNONOFRW.FRW.CBS_Config.CBS_Config
     Dim objseq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
-    Dim objBbkConfig As New WELNONOFRW.FRW.CBS_Config.CBS_Config
     Dim objBL As New clsBL_INSInstanceEnt
     Dim objdal As New clsDAL_INSInstanceEnt
     Dim objtxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
-    Dim ObjWELNONO As New WELNONO.DAL_WELNONO.clsWELNONO
     Dim objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Dim objdraft As New WELNONOFRW.FRW.TTDraft.DAL_Draft
     Dim objuna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Dim objTTDepr As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Dim objWELNONOGEN As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Dim objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Dim objDrafts As New WELNONOFRW.FRW.TTDraft.DAL_Draft
     Dim objAdds As New DAL_Address
@@ -32,33 +28,17 @@ Public Class OM_INSInstanceEnt
     ''' strTxnFlg starts as "N" and is set to "Y" once a connection or transaction is opened. Catch
     ''' blocks roll back only when it is "Y".
     ''' </summary>
-    Dim StrMsgParam As String, strCusID As String, strDDCNo As String, strTxnFlg As String = "N", strKeyID As String
-    Dim strScrMVal As String, ScrCaptnSchema As String
+    Dim StrMsgParam As String, strCusID As String, strTxnFlg As String = "N", strKeyID As String
+    Dim strScrMVal As String
     Dim strUsrID As String, strOPRTN As String, strMnuID As String, OprBrID As String, strLogDt As String, strUnqID As String
     Private _ParentMnuId As String
-    Dim struniqueid As String
-    Dim strScrMnVal As String
-    Private tranmode1 As Boolean
-    Dim dsAdds As DataSet, dsAdds1 As DataSet, dsOM1 As DataSet
-    Dim dsMain As DataSet, dsreturn As DataSet
-    Dim mode As String, XMLSchema As String, strerrmsg As String, strtxnflag As String
-    Dim strScrChangXML As String, strPKID As String, strconn As String
-    Dim StrRet() As String = New String(2) {}
-    Dim strScreen As String
-    Dim StrLclRet() As String = New String(2) {}
-    Dim strCrtdBy As String, strCrtdDt As String, strBrID As String, StrScrId As String
-    Dim strscreenxml As String, strMsgID As String, strAssetid As String, KeyFieldValue As String
-    Dim _ParentScrId As String, _ParentXML As String, stroprbrid As String
-    Dim strMonth As String, strBusnsDt As String, strYear As String
-    Dim dsdraft As New DataSet, dss As New DataSet
-    Dim colparam As Collection
-    Dim DsSel As New DataSet
+    Dim dsAdds As DataSet, dsAdds1 As DataSet
+    Dim strerrmsg As String
+    Dim strconn As String
+    Dim strBrID As String, StrScrId As String
+    Dim _ParentXML As String, stroprbrid As String
     Dim StrTableName As String, strlang As String
-    Dim dsnew As New DataSet
-    Private ReadOnly KeyField1 As String = "MnuId"
     Dim strPrdID As String, strAcctID As String, strXml As String
-    Dim dsaddr As New DataSet
-    Dim HDNAdrDet As String
 
     Private _ScrXmlSchema As String
     Public Property ScrXmlSchema() As String
@@ -79,7 +59,6 @@ Public Class OM_INSInstanceEnt
         End Set
     End Property
 
-    Dim passval As String
     ''' <summary>
     ''' This handles server events from the screen: the customer ID lookup, the nominee ID lookup
     ''' and the hidden button. Branch and start date are reset to the session values on every event.
@@ -379,9 +358,6 @@ Public Class OM_INSInstanceEnt
 
 
 
-    Dim dsby As New DataSet, ds1 As New DataSet
-
-
     ''' <summary>
     ''' The function returns Nothing when the sequence yields no table or no row.
     ''' </summary>
@@ -429,7 +405,6 @@ Public Class OM_INSInstanceEnt
     End Function
 
 
-    Dim dssupd As New DataSet
     Private Function FnGenNOMID(ByVal strUniqueID As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
         Try
 
