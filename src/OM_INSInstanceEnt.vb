@@ -8,7 +8,6 @@ Public Class OM_INSInstanceEnt
     ''' </summary>
     Private ColnEntVar As Collection()
     Private dsOM As DataSet
-    Private dsRes As DataSet
     Dim objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Dim objBConfg As New WELNONOFRW.FRW.CBS_Config.CBS_Config
     Dim objseq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
@@ -114,7 +113,6 @@ Public Class OM_INSInstanceEnt
                     End If
                     SelReturn = objdal.FnSelFrmCustmr(strUnqID, strCusBrID, strCusID)
                     If SelReturn(0) = "-1" Then
-                        dsRes = objTTDepr.FnXMLToDS(SelReturn(1), "")
                         SelReturn1 = objAdds.FuncFetchAddDetail(strUnqID, strCusID, "CUS", "")
                         If SelReturn1(0) = "-1" Then
                             dsAdds = New DataSet

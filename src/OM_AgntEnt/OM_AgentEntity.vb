@@ -73,12 +73,10 @@ Public Class OM_AgentEntity
     Dim struniqueid As String
     Dim strScrMnVal As String
     Dim strscreenxml As String
-    Dim strMsgID, strlang, strScrChangXML, strapprove As String
+    Dim strMsgID, strlang, strScrChangXML As String
     Dim strPKID As String
     Dim Mode As String
-    Dim strtxnflag As String
     'End of Address required logic purpose
-    Dim tranmode1, tranmode2 As Boolean
     Dim _ParentMnuId As String 'Temp Variable
     Dim StrMsgParam As String 'used in sp flow
     Dim strerrmsg1 As String 'used in sp flow
@@ -158,16 +156,15 @@ Public Class OM_AgentEntity
             ' rebuilt whenever AgentID changes.
             strScrMnVal = ds.Tables("INS_tAgentEnt").Rows(0).Item("BrId") + "|" + ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID")
             strconn = objBbkConfig.GetCnStr
-            tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
+            objtxn.FuncCreateConnection(struniqueid, strconn)
             ' All branches run inside this one transaction. Each branch commits only when its
             ' final status is "-1" and rolls back otherwise.
-            tranmode2 = objtxn.FuncBeginTransaction(struniqueid, UdtTransactionLevel.ReadUnCommitted)
+            objtxn.FuncBeginTransaction(struniqueid, UdtTransactionLevel.ReadUnCommitted)
             'changes in sequence opration
             If Mode = "NC" Or Mode = "GC" Then
                 AgentID = ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID")
                 objdal.ScrXmlSchema = _ScrXmlSchema
 
-                strtxnflag = "Y"
                 StrLclRet(0) = "-1"
                 'Fn checking the uniqueness avoiding 
                 Dim cusid As String
@@ -216,7 +213,6 @@ Public Class OM_AgentEntity
                         End If
 
                         If StrLclRet(0) = "0" Then
-                            strapprove = "0"
                             ' The audit columns go onto a copy, so the ds returned to the screen
                             ' keeps its original columns. FnAssignToDS also cannot add the same
                             ' column twice to one dataset.
@@ -264,7 +260,6 @@ Public Class OM_AgentEntity
             ElseIf Mode = "MC" Then
                 Dim modbln As String = "Y"
                 Dim insbln As String = "N"
-                strtxnflag = "Y"
                 ''code to resolve the draft resolve issue in agent entry screen--AgentId issue
                 StrLclRet = objuna.FnChkApprv(struniqueid, strScreen)
                 'end
@@ -360,7 +355,6 @@ Public Class OM_AgentEntity
                 End If
                 Return StrLclRet
             ElseIf Mode = "R" Then
-                strtxnflag = "Y"
                 ' The FnReject status is replaced by the update status on the next call. Only the
                 ' update result decides the commit.
                 StrLclRet = objuna.FnReject(struniqueid, strScreen, strScrMnVal, BrId)
@@ -392,7 +386,6 @@ Public Class OM_AgentEntity
                 Return StrLclRet
 
             ElseIf Mode = "A" Then
-                strtxnflag = "Y"
                 ' The status codes from FnApprove are handled as follows. "1" means the pending
                 ' data is returned and must be applied. "2" is reported as P003 and committed.
                 ' "3", "4" and "5" map to P007, V040 and P008 and are rolled back.
@@ -477,8 +470,8 @@ Public Class OM_AgentEntity
             struniqueid = strScreen & strCrtdBy & LoginTime
             strScrMnVal = ds.Tables("INS_tAgentEnt").Rows(0).Item("BrId") + "|" + ds.Tables("INS_tAgentEnt").Rows(0).Item("AgentID")
             strconn = objBbkConfig.GetCnStr
-            tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
-            tranmode2 = objtxn.FuncBeginTransaction(struniqueid, UdtTransactionLevel.ReadUnCommitted)
+            objtxn.FuncCreateConnection(struniqueid, strconn)
+            objtxn.FuncBeginTransaction(struniqueid, UdtTransactionLevel.ReadUnCommitted)
 
             objuna.FuncInitComp()
             If Mode = "M" Then
