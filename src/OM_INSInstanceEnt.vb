@@ -623,7 +623,7 @@ Public Class OM_INSInstanceEnt
             Dim SelRtnRecSts() As String = New String(2) {}
             Dim Retval() As String = New String(2) {}
             Dim SelReturn1() As String = New String(2) {}
-            Dim strBrID As String, StrNomBrId As String
+            Dim strBrID As String
             Dim n As Integer
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             objtxn.FuncCreateConnection(strUnqID, strconn)
@@ -665,8 +665,6 @@ Public Class OM_INSInstanceEnt
                     objTEntity.TableName = "INS_tInstEnt"
                     If dsFetch.Tables.Contains("DEP_tApplntNomneeDetl") Then
                         dtApplnt = dsFetch.Tables("DEP_tApplntNomneeDetl").Copy
-                        ' Rows(0) assumes the nominee table, when present, has at least one row.
-                        StrNomBrId = dsFetch.Tables("DEP_tApplntNomneeDetl").Rows(0)("BrId_SAM_tBrMst")
 
                         dtApplnt.TableName = "DEP_tApplntNomneeDetl"
                         ' NomAdd carries each nominee's address XML inside the grid, one address
@@ -1309,14 +1307,13 @@ Public Class OM_INSInstanceEnt
     ''' </summary>
     Private Function FnApprove(ByVal strUnqID As String, ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As String()
         Try
-            Dim dsFetch, dsChk, dsFetPrim, dsOMcopy As DataSet
+            Dim dsFetch, dsFetPrim, dsOMcopy As DataSet
             Dim ApMsgID As String, UnAuthSelReturn() As String = New String(2) {}
             Dim i As Integer
             Dim SelReturn() As String = New String(2) {}
             Dim DALReturn() As String = New String(2) {}
             dsFetPrim = New DataSet
             dsFetch = New DataSet
-            dsChk = New DataSet
             dsOMcopy = New DataSet
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             OprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
